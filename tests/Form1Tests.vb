@@ -31,6 +31,9 @@ Public Class Form1Tests
             AddHandler timer.Tick,
                 Sub()
                     timer.Stop()
+                    ' Lets the dialog's own pending work run first: Mono's file dialog deadlocks when
+                    ' it changes folder while its thumbnail thread waits for this thread.
+                    Application.DoEvents()
                     For Each other In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot _form).ToArray()
                         opened.Add(other)
                         answer(other)
@@ -60,22 +63,21 @@ Public Class Form1Tests
         File.WriteAllBytes("b.txt", {})
         Dim chosen = Path.GetFullPath("a.png")
         Dim listed As String() = Nothing
-
-        Dim answers = 0
+        Dim navigated = False
         Press("Button2",
               Sub(dialog)
                   ' Mono's dialog opens in the folder it last showed, so it is first sent to the
-                  ' working folder, and the file is chosen once that folder is listed.
-                  answers += 1
+                  ' working folder, and the file is chosen once that folder's listing has settled.
                   Dim all = dialog.Controls.Cast(Of Control)()
                   Dim items = all.OfType(Of ListView)().Single().Items.Cast(Of ListViewItem)().Select(Function(item) item.Text).ToArray()
                   Dim fileName = all.OfType(Of ComboBox)().Single(Function(box) box.DropDownStyle = ComboBoxStyle.DropDown)
-                  If answers = 1 Then
+                  If Not navigated Then
+                      navigated = True
                       fileName.Text = _folder
-                  ElseIf items.Any() Then
-                      listed = items
+                  ElseIf items.Any() AndAlso listed IsNot Nothing AndAlso items.SequenceEqual(listed) Then
                       fileName.Text = chosen
                   Else
+                      listed = items
                       Return
                   End If
                   DirectCast(all.Single(Function(c) c.Text = "Open"), Button).PerformClick()
