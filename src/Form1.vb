@@ -75,7 +75,7 @@ Public Class Form1
                     dataHead_ = i
                     ' Zero doubles as "no match", so a header at offset 0 is never accepted.
                     For c As Integer = 0 To _startPattern.Length - 1
-                        If galleryfile(i + c) <> _startPattern(c) Then
+                        If i + c >= galleryfile.Length OrElse galleryfile(i + c) <> _startPattern(c) Then
                             dataHead_ = 0
                             Exit For
                         End If
@@ -95,7 +95,7 @@ Public Class Form1
                 If galleryfile(i) = _sexFemalePattern(0) Then
                     dataHead = i
                     For c As Integer = 0 To _sexFemalePattern.Length - 1
-                        If galleryfile(i + c) <> _sexFemalePattern(c) Then
+                        If i + c >= galleryfile.Length OrElse galleryfile(i + c) <> _sexFemalePattern(c) Then
                             dataHead = 0
                             Exit For
                         End If
@@ -106,7 +106,7 @@ Public Class Form1
                     Else
                         dataHead = i
                         For c As Integer = 0 To _sexMalePattern.Length - 1
-                            If galleryfile(i + c) <> _sexMalePattern(c) Then
+                            If i + c >= galleryfile.Length OrElse galleryfile(i + c) <> _sexMalePattern(c) Then
                                 dataHead = 0
                                 Exit For
                             End If
@@ -123,7 +123,7 @@ Public Class Form1
                 If galleryfile(i) = _lastNamePattern(0) Then
                     dataHead = i
                     For c As Integer = 0 To _lastNamePattern.Length - 1
-                        If galleryfile(i + c) <> _lastNamePattern(c) Then
+                        If i + c >= galleryfile.Length OrElse galleryfile(i + c) <> _lastNamePattern(c) Then
                             dataHead = 0
                             Exit For
                         End If
@@ -135,7 +135,7 @@ Public Class Form1
                 If galleryfile(i) = _firstNamePattern(0) Then
                     dataHead = i
                     For c As Integer = 0 To _firstNamePattern.Length - 1
-                        If galleryfile(i + c) <> _firstNamePattern(c) Then
+                        If i + c >= galleryfile.Length OrElse galleryfile(i + c) <> _firstNamePattern(c) Then
                             dataHead = 0
                             Exit For
                         End If
@@ -147,7 +147,7 @@ Public Class Form1
                 If galleryfile(i) = _nickNamePattern(0) Then
                     dataHead = i
                     For c As Integer = 0 To _nickNamePattern.Length - 1
-                        If galleryfile(i + c) <> _nickNamePattern(c) Then
+                        If i + c >= galleryfile.Length OrElse galleryfile(i + c) <> _nickNamePattern(c) Then
                             dataHead = 0
                             Exit For
                         End If
@@ -161,7 +161,7 @@ Public Class Form1
                 If galleryfile(i) = _sizePattern(0) Then
                     dataHead = i
                     For c As Integer = 0 To _sizePattern.Length - 1
-                        If galleryfile(i + c) <> _sizePattern(c) Then
+                        If i + c >= galleryfile.Length OrElse galleryfile(i + c) <> _sizePattern(c) Then
                             dataHead = 0
                             Exit For
                         End If
@@ -202,6 +202,10 @@ Public Class Form1
                             Dim ms As System.IO.MemoryStream = New System.IO.MemoryStream
                             bmp.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
                             imageData = ms.ToArray
+                            ms.Dispose()
+                            g.Dispose()
+                            fnt.Dispose()
+                            bmp.Dispose()
 
                         Else
                             ' If any name is missing, the plain base picture is used instead.
@@ -255,6 +259,7 @@ Public Class Form1
 
         Dim ofd As OpenFileDialog = New OpenFileDialog()
         ofd.Filter = "PNG File|*.png"
+        ofd.RestoreDirectory = True
 
         If ofd.ShowDialog() = DialogResult.OK Then
             TextBox1.Text = ofd.FileName

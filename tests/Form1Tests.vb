@@ -131,6 +131,8 @@ Public Class Form1Tests
                 scene.Write(chara, 0, chara.Length)
                 scene.Write({2, 0, 0, 0, 9, 9}, 0, 6)
             Next
+            ' A header's first byte too near the end to hold the whole header.
+            scene.WriteByte(100)
             File.WriteAllBytes("scene.png", scene.ToArray())
         End Using
         Control("TextBox1").Text = "scene.png"
