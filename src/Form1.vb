@@ -20,7 +20,6 @@ Public Class Form1
             TextBox1.Enabled = True
             Exit Sub
         End If
-        Dim basePng As Byte() = My.Resources.Resource1.base
 
         'キャラデータパターン
         '"KoikatuCharaSP"のヘッダ17バイト + (たぶん)バージョン番号
