@@ -41,8 +41,8 @@ Public Class Form1
         'A8 6E 69 63 6B 6E 61 6D 65 'str データ長 ニックネーム
         Dim _nickNamePattern As Byte() = New Byte() {&HA8, &H6E, &H69, &H63, &H6B, &H6E, &H61, &H6D, &H65}
 
-        Dim dataHead_ As Integer = 0
-        ' This is scratch space that is reused for every pattern check. Only dataHead_ holds the
+        Dim charaDataHead As Integer = 0
+        ' This is scratch space that is reused for every pattern check. Only charaDataHead holds the
         ' start of the current character.
         Dim dataHead As Integer = 0
 
@@ -71,16 +71,16 @@ Public Class Form1
             If startFlag = False Then
                 If galleryfile(i) = _startPattern(0) Then
                     'キャラデータのパターンと一致しているかどうか
-                    dataHead_ = i
+                    charaDataHead = i
                     ' Zero doubles as "no match", so a header at offset 0 is never accepted.
                     For c As Integer = 0 To _startPattern.Length - 1
                         If i + c >= galleryfile.Length OrElse galleryfile(i + c) <> _startPattern(c) Then
-                            dataHead_ = 0
+                            charaDataHead = 0
                             Exit For
                         End If
                     Next
                     'キャラデータのスタートポイントを記録
-                    If dataHead_ <> 0 Then
+                    If charaDataHead <> 0 Then
                         startFlag = True
                     End If
                 End If
@@ -174,7 +174,7 @@ Public Class Form1
 
                         '終端位置が見つかった時
                         '抽出
-                        Dim carrdata = galleryfile.Skip(dataHead_).Take(dataHead - dataHead_ + 1).ToArray
+                        Dim carrdata = galleryfile.Skip(charaDataHead).Take(dataHead - charaDataHead + 1).ToArray
 
                         Dim imageData As Byte()
 
