@@ -174,7 +174,7 @@ Public Class Form1
 
                         '終端位置が見つかった時
                         '抽出
-                        Dim carrdata = galleryfile.Skip(charaDataHead).Take(dataHead - charaDataHead + 1).ToArray
+                        Dim charaData = galleryfile.Skip(charaDataHead).Take(dataHead - charaDataHead + 1).ToArray
 
                         Dim imageData As Byte()
 
@@ -184,10 +184,10 @@ Public Class Form1
                         ' starts at 510.
                         If (indexLastNameHead <> 0) And (indexFirstNameHead <> 0) And (indexNickNameHead <> 0) Then
                             '名前取得
-                            Dim name As Byte() = galleryfile.Skip(indexLastNameHead + _lastNamePattern.Length + 1).Take(indexFirstNameHead - (indexLastNameHead + _lastNamePattern.Length + 1)).ToArray
-                            Dim lastname As String = System.Text.Encoding.UTF8.GetString(name)
-                            Dim caracter As Byte() = galleryfile.Skip(indexFirstNameHead + _firstNamePattern.Length + 1).Take(indexNickNameHead - (indexFirstNameHead + _firstNamePattern.Length + 1)).ToArray
-                            Dim firstname As String = System.Text.Encoding.UTF8.GetString(caracter)
+                            Dim lastNameBytes As Byte() = galleryfile.Skip(indexLastNameHead + _lastNamePattern.Length + 1).Take(indexFirstNameHead - (indexLastNameHead + _lastNamePattern.Length + 1)).ToArray
+                            Dim lastname As String = System.Text.Encoding.UTF8.GetString(lastNameBytes)
+                            Dim firstNameBytes As Byte() = galleryfile.Skip(indexFirstNameHead + _firstNamePattern.Length + 1).Take(indexNickNameHead - (indexFirstNameHead + _firstNamePattern.Length + 1)).ToArray
+                            Dim firstname As String = System.Text.Encoding.UTF8.GetString(firstNameBytes)
 
                             ' The card is 252×352 on a white background, with the last name at y=5
                             ' and the first name 40 pixels below it.
@@ -218,13 +218,13 @@ Public Class Form1
                                 stream.Write(imageData, 0, imageData.Length)
                                 ' The picture comes first and the character data is appended after
                                 ' it, so the card still opens as an image.
-                                stream.Write(carrdata, 0, carrdata.Length)
+                                stream.Write(charaData, 0, charaData.Length)
                             End Using
                             counterFemale += 1S
                         ElseIf sex = "male" Then
                             Using stream As New System.IO.FileStream("out\male\" & fileName & "_" & Format(counterMale, "0000") & ".png", System.IO.FileMode.Create, System.IO.FileAccess.Write)
                                 stream.Write(imageData, 0, imageData.Length)
-                                stream.Write(carrdata, 0, carrdata.Length)
+                                stream.Write(charaData, 0, charaData.Length)
                             End Using
                             counterMale += 1S
                         End If
