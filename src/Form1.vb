@@ -220,20 +220,20 @@ Public Class Form1
                                 ' it, so the card still opens as an image.
                                 stream.Write(charaData, 0, charaData.Length)
                             End Using
-                            counterFemale += 1S
+                            counterFemale += 1
                         ElseIf sex = "male" Then
                             Using stream As New System.IO.FileStream("out\male\" & fileName & "_" & Format(counterMale, "0000") & ".png", System.IO.FileMode.Create, System.IO.FileAccess.Write)
                                 stream.Write(imageData, 0, imageData.Length)
                                 stream.Write(charaData, 0, charaData.Length)
                             End Using
-                            counterMale += 1S
+                            counterMale += 1
                         End If
 
                         ' Clear the per-character state so the next character cannot reuse old
                         ' name positions or sex, and the header search starts again.
-                        indexLastNameHead = 0I
-                        indexFirstNameHead = 0I
-                        indexNickNameHead = 0I
+                        indexLastNameHead = 0
+                        indexFirstNameHead = 0
+                        indexNickNameHead = 0
                         sex = ""
                         startFlag = False
 
